@@ -5,7 +5,7 @@ Module Ejemplo
         Dim sent As New SentDocumentosEntregados.SentDocumentosEntregados
         Mostrar("DsRecorrerCodigo", sent.DsRecorrerCodigo(1).Tables(0))
         Mostrar("DsRecorrerDescripcion", sent.DsRecorrerDescripcion(10, 101, 1).Tables(0))
-        Mostrar("DrCargarDetalleDocumentosEntregados", sent.DrCargarDetalleDocumentosEntregados(10, "101"))
+        Mostrar("DrCargarDetalleDocumentosEntregados", sent.DrCargarDetalleDocumentosEntregados(10, "101", 1))
         Mostrar("DsCargarDatos", sent.DsCargarDatos(1, 20, "001-0001").Tables(0))
         Mostrar("DtCargarDetalleConsultaDebitosClientes", sent.DtCargarDetalleConsultaDebitosClientes(1, 1))
         Mostrar("DtCargarDetalleConsultaDebitosClientes1", sent.DtCargarDetalleConsultaDebitosClientes1(2, 1))

@@ -28,6 +28,7 @@ Public Class SentDocumentosEntregados
     Public Function DsRecorrerCodigo(ByVal empcodigo As Long) As DataSet
         cnn = New SqlConnection
         Dim ser As New BD.ABD
+        ds = New DataSet
         Try
             cnn = ser.Abrir
             sql = ""
@@ -35,7 +36,6 @@ Public Class SentDocumentosEntregados
             ' sheet number gives one grid row per sheet however many sales it carries.
             sql = "SELECT CODCOMPROBANTE AS CODCOMPROBANTE, NUMEROPLANILLA AS NUMERO FROM DOCUMENTOSENTREGADOS WHERE CODEMPRESA = " & empcodigo & " GROUP BY CODCOMPROBANTE,NUMEROPLANILLA"
             da = New SqlDataAdapter(sql, cnn)
-            ds = New DataSet
             da.Fill(ds)
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -76,7 +76,7 @@ Public Class SentDocumentosEntregados
                     " ISNULL((SELECT MAX(RTRIM(C.DESCOBRADOR)) FROM COBRADOR C, DOCUMENTOSENTREGADOS DE WHERE DE.CODCOBRADOR=C.CODCOBRADOR AND DE.CODVENTA=V.CODVENTA),'') AS DESCOBRADOR, " & _
                     " MAX(V.NUMVENTA) AS NUNVENTA, " & _
                     " SUM(FC.SALDOCUOTA) AS SALDO, " & _
-                    " MIN(CONVERT(VARCHAR(10),FC.FECHAVCTO,103)) AS FECHAVENCIMIENTO, SUM((V.TOTALGRAVADA + V.TOTALIVA + V.TOTALEXENTA - TOTALDESCUENTO)) AS IMPORTE" & _
+                    " CONVERT(VARCHAR(10),MIN(FC.FECHAVCTO),103) AS FECHAVENCIMIENTO, MAX((V.TOTALGRAVADA + V.TOTALIVA + V.TOTALEXENTA - TOTALDESCUENTO)) AS IMPORTE" & _
                     " FROM VENTAS V, CLIENTES CL, SUCURSAL S, MONEDA M, ZONA Z, CIUDAD C, VENDEDOR VE, FACTURACOBRAR FC " & _
                     " WHERE V.CODCLIENTE = CL.CODCLIENTE And S.CODSUCURSAL = V.CODSUCURSAL AND M.CODMONEDA=V.CODMONEDA AND CL.CODZONA=Z.CODZONA AND Z.CODCIUDAD=C.CODCIUDAD " & _
                     " AND CL.CODVENDEDOR=VE.CODVENDEDOR AND FC.CODVENTA=V.CODVENTA AND V.CODEMPRESA =" & empcodigo & " AND V.CODVENTA =" & codventa & _
@@ -127,7 +127,7 @@ Public Class SentDocumentosEntregados
                     "ISNULL((SELECT MAX(RTRIM(C.DESCOBRADOR)) FROM COBRADOR C, DOCUMENTOSDEVUELTOS DE WHERE DE.CODCOBRADOR=C.CODCOBRADOR AND DE.CODVENTA=V.CODVENTA),'') AS DESCOBRADOR, " & _
                     "MAX(V.NUMVENTA) AS NUNVENTA, " & _
                     "SUM(FC.SALDOCUOTA) AS SALDO, " & _
-                    "MIN(CONVERT(VARCHAR(10),FC.FECHAVCTO,103)) AS FECHAVENCIMIENTO, SUM((V.TOTALGRAVADA + V.TOTALIVA + V.TOTALEXENTA - TOTALDESCUENTO)) AS IMPORTE" & _
+                    "CONVERT(VARCHAR(10),MIN(FC.FECHAVCTO),103) AS FECHAVENCIMIENTO, MAX((V.TOTALGRAVADA + V.TOTALIVA + V.TOTALEXENTA - TOTALDESCUENTO)) AS IMPORTE" & _
                     " FROM VENTAS V, CLIENTES CL, SUCURSAL S, MONEDA M, ZONA Z, CIUDAD C, VENDEDOR VE, FACTURACOBRAR FC" & _
                     " WHERE V.CODCLIENTE = CL.CODCLIENTE And S.CODSUCURSAL = V.CODSUCURSAL AND M.CODMONEDA=V.CODMONEDA AND CL.CODZONA=Z.CODZONA AND Z.CODCIUDAD=C.CODCIUDAD " & _
                     " AND CL.CODVENDEDOR=VE.CODVENDEDOR AND FC.CODVENTA=V.CODVENTA AND V.CODEMPRESA =" & empcodigo & " AND V.CODVENTA =" & codventa & _
@@ -163,9 +163,8 @@ Public Class SentDocumentosEntregados
               " WHERE CO.CODCOMPROBANTE = TC.CODCOMPROBANTE AND FC.CODNUMEROCUOTA=FA.CODNUMEROCUOTA AND FC.CODVENTA = FA.CODVENTA" & _
               " And CO.CODCOBRANZA = FA.CODCOBRANZA AND CO.MON_CODMONEDA=FA.CODMONEDA AND CO.CODFORCOBRO=FA.CODFORCOBRO AND V.CODVENTA=FC.CODVENTA AND V.CODVENTA =" & codventa & " "
         cmd = New SqlCommand(sql, cnn)
-        ' The reader is returned open. No CommandBehavior is given, so closing the reader
-        ' leaves this connection open.
-        dr = cmd.ExecuteReader
+        ' The reader is returned open. Closing it closes this connection.
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
     Public Function DrCargarGrillaMovimiento(ByVal codventa As Long, ByVal empcodigo As Long) As SqlDataReader
@@ -184,7 +183,7 @@ Public Class SentDocumentosEntregados
               " FROM DOCUMENTOSDEVUELTOS DD, TIPOCOMPROBANTE TC WHERE DD.CODCOMPROBANTE=TC.CODCOMPROBANTE AND DD.CODVENTA =" & codventa & " AND DD.CODEMPRESA =" & empcodigo & _
               " ORDER BY FECHAORDEN "
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
     Public Function DsCargarDatos(ByVal empcodigo As Long, ByVal codcomprobante As Long, ByVal numero As String) As DataSet
@@ -205,30 +204,32 @@ Public Class SentDocumentosEntregados
         ' with no value, and SQL Server then rejects the command.
         da.SelectCommand.Parameters.AddWithValue("@numero", If(numero, ""))
         ds = New DataSet
-        ' There is no Try in this method, so query errors reach the caller and the two close
-        ' calls below are skipped.
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        ' Query errors reach the caller after the connection is closed.
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
-    Public Function DrCargarDetalleDocumentosEntregados(ByVal codcomprobante As Long, ByVal numeroplanilla As String) As SqlDataReader
+    Public Function DrCargarDetalleDocumentosEntregados(ByVal codcomprobante As Long, ByVal numeroplanilla As String, ByVal empcodigo As Long) As SqlDataReader
         cnn = New SqlConnection
         Dim ser As New BD.ABD
         cnn = ser.Abrir
         sql = ""
-        ' No company filter is applied. Rows come from every company whose sheet has this type
-        ' and number.
+        ' Only the sheet of the given company is read.
         sql = "SELECT RTRIM(TC.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO, TC.CODCOMPROBANTE AS CODCOMPROBANTE, V.NUMVENTA AS NUMVENTA, V.CODVENTA AS CODVENTA, M.CODMONEDA AS CODMONEDA, M.NUMMONEDA AS NUMMONEDA, " & _
               "ISNULL(DE.IMPORTE,0) AS IMPORTE, RTRIM(C.NUMCLIENTE) AS NUMCLIENTE, RTRIM(C.APELLIDO) + ' ' + RTRIM(C.NOMBRE) AS CLIENTE" & _
               " FROM TIPOCOMPROBANTE TC, VENTAS V, MONEDA M, DOCUMENTOSENTREGADOS DE, CLIENTES C" & _
               " WHERE V.CODMONEDA=M.CODMONEDA AND TC.CODCOMPROBANTE=V.CODCOMPROBANTE AND DE.CODVENTA=V.CODVENTA AND C.CODCLIENTE=V.CODCLIENTE " & _
-              " AND DE.CODCOMPROBANTE =" & codcomprobante & " AND DE.NUMEROPLANILLA =@numeroplanilla"
+              " AND DE.CODCOMPROBANTE =" & codcomprobante & " AND DE.NUMEROPLANILLA =@numeroplanilla AND DE.CODEMPRESA =@empcodigo"
         cmd = New SqlCommand(sql, cnn)
         cmd.Parameters.AddWithValue("@numeroplanilla", If(numeroplanilla, ""))
-        ' The reader is returned open on the connection opened above, and the caller has to
-        ' close it.
-        dr = cmd.ExecuteReader
+        cmd.Parameters.AddWithValue("@empcodigo", empcodigo)
+        ' The reader is returned open on the connection opened above. Closing it closes the
+        ' connection.
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
     Public Function DsRecorrerDescripcion(ByVal Codigo_de_Busqueda As Long, ByVal Codigo_de_Busqueda1 As Long, ByVal EmpCodigo As Long) As DataSet
@@ -245,9 +246,12 @@ Public Class SentDocumentosEntregados
         da = New SqlDataAdapter
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
     Public Function rango2(ByVal nombre_campo As String, ByVal nombre_tabla As String, ByVal campo_buscado As String, ByVal variable_ingresada As String, ByVal codigo_empresa As Long, ByVal condicion As String) As String
@@ -279,6 +283,7 @@ Public Class SentDocumentosEntregados
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 End Class

@@ -14,6 +14,11 @@ Public Class PruebasSentDocumentosEntregados
         Return tabla.Rows.Cast(Of DataRow).Select(Function(f) String.Join("|", columnas.Select(Function(c) f(c)))).ToArray()
     End Function
 
+    ' The state of the connection that the last call opened.
+    Function EstadoConexion() As ConnectionState
+        Return sent.GetType().GetField("cnn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(sent).State
+    End Function
+
     <Fact>
     Sub DsRecorrerCodigoDaUnaFilaPorPlanillaDeLaEmpresa()
         Assert.Equal({"10|101", "10|103"}, Filas(sent.DsRecorrerCodigo(1).Tables(0), "CODCOMPROBANTE", "NUMERO").OrderBy(Function(f) f))
@@ -26,9 +31,12 @@ Public Class PruebasSentDocumentosEntregados
     End Sub
 
     <Fact>
-    Sub DrCargarDetalleDocumentosEntregadosTraeLasVentasDeLaPlanillaDeCadaEmpresa()
-        Assert.Equal({"FC|F1|GS|1100|LOPEZ MARIA", "FC|F2|GS|200|LOPEZ MARIA", "FC|F4|GS|400|LOPEZ MARIA"},
-                     Filas(sent.DrCargarDetalleDocumentosEntregados(10, "101"), "NUMTIPOCOMPRO", "NUMVENTA", "NUMMONEDA", "IMPORTE", "CLIENTE").OrderBy(Function(f) f))
+    Sub DrCargarDetalleDocumentosEntregadosTraeLasVentasDeLaPlanillaDeLaEmpresa()
+        ' Company 2 has a sheet of the same type and number.
+        Assert.Equal({"FC|F1|GS|1100|LOPEZ MARIA", "FC|F2|GS|200|LOPEZ MARIA"},
+                     Filas(sent.DrCargarDetalleDocumentosEntregados(10, "101", 1), "NUMTIPOCOMPRO", "NUMVENTA", "NUMMONEDA", "IMPORTE", "CLIENTE").OrderBy(Function(f) f))
+        ' Closing the reader closes its connection.
+        Assert.Equal(ConnectionState.Closed, EstadoConexion())
     End Sub
 
     <Fact>
@@ -41,8 +49,9 @@ Public Class PruebasSentDocumentosEntregados
     <Fact>
     Sub DtCargarDetalleConsultaDebitosClientesTraeLaPlanillaEntregadaYElSaldo()
         Dim t = sent.DtCargarDetalleConsultaDebitosClientes(1, 1)
-        Assert.Equal({"F1|80|10/04/2026|103|S|PE|ENTREGA|JUAN|01/03/2026|CENTRO|ASUNCION|ANA"},
-                     Filas(t, "NUNVENTA", "SALDO", "FECHAVENCIMIENTO", "NUMEROPLANILLA", "RENDIDO", "NUMTIPOCOMPROPLANILLA", "DESCOMPROBANTEPLANILLA", "DESCOBRADOR", "FECHAMOVIMIENTO", "DESZONA", "DESCIUDAD", "DESVENDEDOR"))
+        ' Three installments: the amount is the sale's once, and the earliest due date is 10/04, not 09/05.
+        Assert.Equal({"F1|80|10/04/2026|1100|103|S|PE|ENTREGA|JUAN|01/03/2026|CENTRO|ASUNCION|ANA"},
+                     Filas(t, "NUNVENTA", "SALDO", "FECHAVENCIMIENTO", "IMPORTE", "NUMEROPLANILLA", "RENDIDO", "NUMTIPOCOMPROPLANILLA", "DESCOMPROBANTEPLANILLA", "DESCOBRADOR", "FECHAMOVIMIENTO", "DESZONA", "DESCIUDAD", "DESVENDEDOR"))
         Assert.Equal(#3/15/2026#, t.Rows(0)!FECGRA)
         ' A sale with no installments gives an empty table.
         Assert.Empty(sent.DtCargarDetalleConsultaDebitosClientes(3, 1).Rows)
@@ -51,18 +60,20 @@ Public Class PruebasSentDocumentosEntregados
     <Fact>
     Sub DtCargarDetalleConsultaDebitosClientes1TraeLaPlanillaDevuelta()
         Dim t = sent.DtCargarDetalleConsultaDebitosClientes1(1, 1)
-        Assert.Equal({"F1|80|201|PD|DEVOLUCION|JUAN"}, Filas(t, "NUNVENTA", "SALDO", "NUMEROPLANILLA", "NUMTIPOCOMPROPLANILLA", "DESCOMPROBANTEPLANILLA", "DESCOBRADOR"))
+        Assert.Equal({"F1|80|10/04/2026|1100|201|PD|DEVOLUCION|JUAN"}, Filas(t, "NUNVENTA", "SALDO", "FECHAVENCIMIENTO", "IMPORTE", "NUMEROPLANILLA", "NUMTIPOCOMPROPLANILLA", "DESCOMPROBANTEPLANILLA", "DESCOBRADOR"))
         Assert.False(t.Columns.Contains("RENDIDO"))
     End Sub
 
     <Fact>
     Sub DrCargarGrillaPagosDaElReciboUnaVezPorCuotaAfectada()
         Assert.Equal({"RC|R1|10/04/2026|80", "RC|R1|10/04/2026|80"}, Filas(sent.DrCargarGrillaPagos(1, 1), "NUMTIPOCOMPRO", "NUMCOMPROBANTE", "FECHACOBRO", "IMPORTERECIBO"))
+        Assert.Equal(ConnectionState.Closed, EstadoConexion())
     End Sub
 
     <Fact>
     Sub DrCargarGrillaMovimientoOrdenaEntregasYDevolucionesPorFecha()
         Assert.Equal({"PE|101|05/03/2026", "PD|201|10/03/2026", "PE|103|15/03/2026"}, Filas(sent.DrCargarGrillaMovimiento(1, 1), "NUMTIPOCOMPRO", "NUMEROPLANILLA", "FECHAPLANILLA"))
+        Assert.Equal(ConnectionState.Closed, EstadoConexion())
     End Sub
 
     <Fact>

@@ -170,7 +170,7 @@ Module ServidorSql
     ' 103) and + beside a string literal.
     Function Traducir(ByVal sql As String) As String
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
-        sql = Regex.Replace(sql, "CONVERT\s*\(\s*VARCHAR\s*\(\d+\)\s*,\s*([\w.]+)\s*,\s*103\s*\)", "strftime('%d/%m/%Y',$1)", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "CONVERT\s*\(\s*VARCHAR\s*\(\d+\)\s*,\s*([\w.]+(?:\([\w.]+\))?)\s*,\s*103\s*\)", "strftime('%d/%m/%Y',$1)", RegexOptions.IgnoreCase)
         Return Regex.Replace(sql, "\+\s*('[^']*')\s*\+", "|| $1 ||")
     End Function
 
