@@ -190,7 +190,6 @@ Public Class SentDocumentosEntregados
         cnn = New SqlConnection
         Dim ser As New BD.ABD
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         ' The query yields one row per sale whose type and number match. SALDO falls back to 0
         ' through ISNULL when the sum is null.
@@ -243,7 +242,6 @@ Public Class SentDocumentosEntregados
               "DE.CODCOBRADOR AS CODCOBRADOR, RTRIM(C.NUMCOBRADOR) AS NUMCOBRADOR, RTRIM(C.DESCOBRADOR) AS DESCOBRADOR, DE.RENDIDO AS RENDIDO" & _
               " FROM TIPOCOMPROBANTE TC, DOCUMENTOSENTREGADOS DE, COBRADOR C" & _
               " WHERE DE.CODCOMPROBANTE = TC.CODCOMPROBANTE AND C.CODCOBRADOR=DE.CODCOBRADOR AND DE.CODCOMPROBANTE =" & Codigo_de_Busqueda & " AND DE.NUMEROPLANILLA =" & Codigo_de_Busqueda1 & " AND DE.CODEMPRESA =" & EmpCodigo & " "
-        da = New SqlDataAdapter
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
         Try
